@@ -27,6 +27,26 @@ Partial Public Class Form1
         CreateObjectInNeed()
     End Sub
 
+    Private Sub CreateObjectInNeed()
+        If m_oPop3 Is Nothing Then
+            m_oPop3 = New POPMAINClass()
+        End If
+        If m_oMsg Is Nothing Then
+            m_oMsg = New POPMSGClass()
+        End If
+        If m_oLocalMsg Is Nothing Then
+            m_oLocalMsg = New POPMSGClass()
+        End If
+        If m_oStore Is Nothing Then
+            m_oStore = New MSGSTOREClass()
+        End If
+        If m_oLocalStore Is Nothing Then
+            m_oLocalStore = New MSGSTOREClass()
+            m_szFolder = Application.StartupPath & "\temp"
+            LoadLocalMails()
+        End If
+    End Sub
+
     <STAThread()> _
     Public Shared Sub Main()
         Application.Run(New Form1())
@@ -166,12 +186,12 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Sub m_oPop3_OnConnected()
+    Private Sub m_oPop3_OnConnected() Handles m_oPop3.OnConnected
         UpdateStatus("Connected")
         m_oPop3.GetTotalOfMails()
     End Sub
 
-    Private Sub m_oPop3_OnClosed()
+    Private Sub m_oPop3_OnClosed() Handles m_oPop3.OnClosed
         If m_bError = False Then
             UpdateStatus("Completed")
         End If
@@ -179,7 +199,7 @@ Partial Public Class Form1
         LoadLocalMails()
     End Sub
 
-    Private Sub m_oPop3_OnGetTotalOfMails(ByVal lCount As Integer)
+    Private Sub m_oPop3_OnGetTotalOfMails(ByVal lCount As Integer) Handles m_oPop3.OnGetTotalOfMails
         Dim i As Long
         Dim nCount As Long = lCount
 
@@ -196,13 +216,13 @@ Partial Public Class Form1
         Next i
     End Sub
 
-    Private Sub m_oPop3_OnError(ByVal lError As Integer, ByVal ErrDescription As String)
+    Private Sub m_oPop3_OnError(ByVal lError As Integer, ByVal ErrDescription As String) Handles m_oPop3.OnError
         m_bError = True
         UpdateStatus(ErrDescription)
         UpdateBtnText("Retrieve Email")
     End Sub
 
-    Private Sub m_oPop3_OnGetMsgID(ByVal sMsgID As String, ByVal lMsg As Integer)
+    Private Sub m_oPop3_OnGetMsgID(ByVal sMsgID As String, ByVal lMsg As Integer) Handles m_oPop3.OnGetMsgID
         m_arMessageIds.Add(sMsgID)
         UpdateStatus("Checking " & lMsg & " ...")
 
@@ -216,7 +236,7 @@ Partial Public Class Form1
     End Sub
 
 
-    Private Sub m_oPop3_OnRetrieved(ByVal sData As String, ByVal lCount As Integer)
+    Private Sub m_oPop3_OnRetrieved(ByVal sData As String, ByVal lCount As Integer) Handles m_oPop3.OnRetrieved
         If m_oStore.SaveEmailById(SZ_INBOX, sData, CStr(m_arMessageIds(lCount - 1))) <> 0 Then
             MessageBox.Show("Warning: save email to inbox failed")
         End If
@@ -230,20 +250,20 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Sub m_oPop3_OnDeleted(ByVal lMsg As Integer)
+    Private Sub m_oPop3_OnDeleted(ByVal lMsg As Integer) Handles m_oPop3.OnDeleted
         UpdateStatus("Deleted " & lMsg)
         If m_nTotalCount = lMsg Then
             m_oPop3.Close()
         End If
     End Sub
 
-    Private Sub m_oPop3_OnRetrieve(ByVal lCount As Integer)
+    Private Sub m_oPop3_OnRetrieve(ByVal lCount As Integer) Handles m_oPop3.OnRetrieve
         m_nCurSize = 0
         UpdateStatus("Start to retrieve " & lCount & "...")
     End Sub
 
 
-    Private Sub m_oPop3_OnReceiving(ByVal lBytes As Integer, ByVal lCount As Integer)
+    Private Sub m_oPop3_OnReceiving(ByVal lBytes As Integer, ByVal lCount As Integer) Handles m_oPop3.OnReceiving
         m_nCurSize = m_nCurSize + lBytes
         UpdateStatus("Retrieved " & m_nCurSize & " bytes ...")
     End Sub
