@@ -382,10 +382,10 @@ Partial Public Class Form1
 
             Dim strContent2 As String = szContent + szBody
             Dim encoder As System.Text.Encoding = System.Text.Encoding.UTF8
-            Dim stream As System.IO.FileStream = System.IO.File.Create(szHtml)
-            Dim data() As Byte = encoder.GetBytes(strContent2)
-            stream.Write(data, 0, data.Length)
-            stream.Close()
+            Using stream As System.IO.FileStream = System.IO.File.Create(szHtml)
+                Dim data() As Byte = encoder.GetBytes(strContent2)
+                stream.Write(data, 0, data.Length)
+            End Using
         End If
 
         m_oLocalMsg.RawContent = ""
@@ -460,7 +460,7 @@ Partial Public Class Form1
                 End If
 
                 szAttName = oMsg.GetAttachmentName(i)
-                szExt = Mid(szAttName, Len(szAttName) - 3)
+                szExt = Mid(szAttName, Math.Max(Len(szAttName) - 3, 1))
 
                 If LCase(szExt) = ".gif" Or LCase(szExt) = ".jpg" Or LCase(szExt) = ".bmp" Or LCase(szExt) = ".png" Then
                     szAttId = oMsg.GetContentID(i)
@@ -488,6 +488,10 @@ Partial Public Class Form1
             szBody = System.Net.WebUtility.HtmlEncode(szBody)
             szBody = Replace(szBody, " ", "&nbsp;")
             szBody = Replace(szBody, vbCrLf, "<br>")
+        Else
+            Dim oSanitizer As New Ganss.Xss.HtmlSanitizer()
+            oSanitizer.AllowedSchemes.UnionWith({"cid", "mailto"})
+            szBody = oSanitizer.Sanitize(szBody)
         End If
 
         Return szBody

@@ -12,10 +12,11 @@ Public Class JobsTests
         "Hi  Bob," & vbCrLf & "<b>x</b> & y" & vbCrLf
     Private Const Html As String = "From: eve@example.org" & vbCrLf & "Subject: Html" & vbCrLf &
         "Content-Type: multipart/mixed; boundary=b" & vbCrLf & vbCrLf & "--b" & vbCrLf & "Content-Type: text/html" & vbCrLf & vbCrLf &
-        "<p><img src=""cid:pic@x""></p>" & vbCrLf & "--b" & vbCrLf & "Content-Type: image/png; name=pic.png" & vbCrLf &
+        "<p><img src=""cid:pic@x""></p><script>document.title='Html'</script>" & vbCrLf & "--b" & vbCrLf & "Content-Type: image/png; name=pic.png" & vbCrLf &
         "Content-ID: <pic@x>" & vbCrLf & "Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf & "iVBORw==" & vbCrLf & "--b" & vbCrLf &
         "Content-Type: text/plain; name=notes.txt" & vbCrLf & "Content-Disposition: attachment; filename=notes.txt" & vbCrLf & vbCrLf &
-        "notes" & vbCrLf & "--b--" & vbCrLf
+        "notes" & vbCrLf & "--b" & vbCrLf & "Content-Type: text/plain; name=ab" & vbCrLf & "Content-Disposition: attachment; filename=ab" & vbCrLf & vbCrLf &
+        "ab" & vbCrLf & "--b--" & vbCrLf
 
     Public Sub New()
         For Each folder As String In {Inbox, Maildir & "new", Maildir & "cur"}
@@ -197,6 +198,8 @@ Public Class JobsTests
         Dim folder As String = Application.StartupPath & "\temp\6831\"
         Assert.Equal("notes", File.ReadAllText(folder & "notes.txt"))
         Assert.Equal(4, File.ReadAllBytes(folder & "pic.png").Length)
+        Assert.Equal("ab", File.ReadAllText(folder & "ab"))
+        Assert.DoesNotContain("<script", m_oForm.webMail.Text)
         Assert.Contains("<p><img src=""" & folder & "pic.png""></p>", m_oForm.webMail.Text)
         Assert.Contains("<a href=""" & folder & "notes.txt"" target=""_blank"">notes.txt</a>", m_oForm.webMail.Text)
     End Sub
