@@ -236,17 +236,17 @@ Partial Public Class Form1
     End Sub
 
 
-    Private Sub m_oPop3_OnRetrieved(ByVal sData As String, ByVal lCount As Integer) Handles m_oPop3.OnRetrieved
-        If m_oStore.SaveEmailById(SZ_INBOX, sData, CStr(m_arMessageIds(lCount - 1))) <> 0 Then
+    Private Sub m_oPop3_OnRetrieved(ByVal sData As String, ByVal lMsg As Integer) Handles m_oPop3.OnRetrieved
+        If m_oStore.SaveEmailById(SZ_INBOX, sData, CStr(m_arMessageIds(lMsg - 1))) <> 0 Then
             MessageBox.Show("Warning: save email to inbox failed")
         End If
 
         If m_bleaveCopy = True Then
-            If lCount = m_nTotalCount Then
+            If lMsg = m_nTotalCount Then
                 m_oPop3.Close()
             End If
         Else
-            m_oPop3.Delete(lCount)
+            m_oPop3.Delete(lMsg)
         End If
     End Sub
 
@@ -257,13 +257,13 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Sub m_oPop3_OnRetrieve(ByVal lCount As Integer) Handles m_oPop3.OnRetrieve
+    Private Sub m_oPop3_OnRetrieve(ByVal lMsg As Integer) Handles m_oPop3.OnRetrieve
         m_nCurSize = 0
-        UpdateStatus("Start to retrieve " & lCount & "...")
+        UpdateStatus("Start to retrieve " & lMsg & "...")
     End Sub
 
 
-    Private Sub m_oPop3_OnReceiving(ByVal lBytes As Integer, ByVal lCount As Integer) Handles m_oPop3.OnReceiving
+    Private Sub m_oPop3_OnReceiving(ByVal lBytes As Integer, ByVal lMsg As Integer) Handles m_oPop3.OnReceiving
         m_nCurSize = m_nCurSize + lBytes
         UpdateStatus("Retrieved " & m_nCurSize & " bytes ...")
     End Sub
