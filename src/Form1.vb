@@ -14,7 +14,7 @@ Partial Public Class Form1
     Private m_nTotalCount As Long = 0
     Private m_arMessageIds As ArrayList = New ArrayList()
     Private m_nCurSize As Long = 0
-    Private m_bleaveCopy As Boolean = False
+    Private m_bLeaveCopy As Boolean = False
     Private m_nLastMessage As Integer
 
     Public Sub New()
@@ -161,9 +161,9 @@ Partial Public Class Form1
             btnRetrieve.Text = "Cancel"
             m_bError = False
             If chkLeaveCopy.Checked Then
-                m_bleaveCopy = True
+                m_bLeaveCopy = True
             Else
-                m_bleaveCopy = False
+                m_bLeaveCopy = False
             End If
 
             CreateObjectInNeed()
@@ -241,7 +241,7 @@ Partial Public Class Form1
             MessageBox.Show("Warning: save email to inbox failed")
         End If
 
-        If m_bleaveCopy = True Then
+        If m_bLeaveCopy = True Then
             If lMsg = m_nTotalCount Then
                 m_oPop3.Close()
             End If
