@@ -106,7 +106,7 @@ Partial Public Class Form1
         nCount = oStore.GetEmailCount(SZ_INBOX)
 
         For i = 0 To nCount - 1
-            szId = oStore.GetEmailId(SZ_INBOX, CInt(i))
+            szId = oStore.GetEmailId(SZ_INBOX, i)
             szFName = oStore.GetEmailFileName(SZ_INBOX, szId)
 
             oMsg.LoadHeader(szFName)
@@ -144,7 +144,7 @@ Partial Public Class Form1
             Exit Sub
         End If
 
-        ShowEmail(CStr(lists.Item(0).Tag))
+        ShowEmail(lists.Item(0).Tag)
         If lists.Item(0).Font.Bold = True Then
             lists.Item(0).Font = New System.Drawing.Font(lists.Item(0).Font, FontStyle.Regular)
         End If
@@ -201,18 +201,17 @@ Partial Public Class Form1
 
     Private Sub m_oPop3_OnGetTotalOfMails(ByVal lCount As Integer) Handles m_oPop3.OnGetTotalOfMails
         Dim i As Long
-        Dim nCount As Long = lCount
 
         m_nTotalCount = lCount
         UpdateStatus("Total " & lCount & " emails on server")
 
-        If nCount = 0 Then
+        If lCount = 0 Then
             m_oPop3.Close()
             Exit Sub
         End If
 
-        For i = 1 To nCount
-            m_oPop3.GetMsgID(CInt(i))
+        For i = 1 To lCount
+            m_oPop3.GetMsgID(i)
         Next i
     End Sub
 
@@ -237,7 +236,7 @@ Partial Public Class Form1
 
 
     Private Sub m_oPop3_OnRetrieved(ByVal sData As String, ByVal lMsg As Integer) Handles m_oPop3.OnRetrieved
-        If m_oStore.SaveEmailById(SZ_INBOX, sData, CStr(m_arMessageIds(lMsg - 1))) <> 0 Then
+        If m_oStore.SaveEmailById(SZ_INBOX, sData, m_arMessageIds(lMsg - 1)) <> 0 Then
             MessageBox.Show("Warning: save email to inbox failed")
         End If
 
@@ -281,10 +280,9 @@ Partial Public Class Form1
         End If
 
         Dim szId As String
-        Dim nCount As Integer = lists.Count
 
         Do While lists.Count > 0
-            szId = CStr(lists.Item(0).Tag)
+            szId = lists.Item(0).Tag
 
             If m_oLocalStore.DeleteEmailById(SZ_INBOX, szId) <> 0 Then
                 MessageBox.Show("Delete email failed")
@@ -306,14 +304,13 @@ Partial Public Class Form1
         Dim pos As Long
         Dim szAttachFolder As String
         Dim oStore As MSGSTOREClass = m_oLocalStore
-        Dim oMsg As POPMSGClass = m_oLocalMsg
 
         szFile = oStore.GetEmailFileName(SZ_INBOX, messageId)
 
         pos = szFile.LastIndexOf("\")
-        szFile = szFile.Substring(CInt(pos + 1))
+        szFile = szFile.Substring(pos + 1)
         pos = szFile.LastIndexOf(".")
-        szAttachFolder = szFile.Substring(0, CInt(pos))
+        szAttachFolder = szFile.Substring(0, pos)
         szHtml = szAttachFolder & ".htm"
         szHtml = m_szFolder & "\" & szHtml
         szAttachFolder = m_szFolder & "\" & szAttachFolder
@@ -353,9 +350,9 @@ Partial Public Class Form1
         oMsg.ImportFile(szFile)
 
         pos = szFile.LastIndexOf("\")
-        szFile = szFile.Substring(CInt(pos + 1))
+        szFile = szFile.Substring(pos + 1)
         pos = szFile.LastIndexOf(".")
-        szAttachFolder = szFile.Substring(0, CInt(pos))
+        szAttachFolder = szFile.Substring(0, pos)
         szHtml = szAttachFolder & ".htm"
         szHtml = m_szFolder & "\" & szHtml
         szAttachFolder = m_szFolder & "\" & szAttachFolder
@@ -380,10 +377,8 @@ Partial Public Class Form1
             szContent = GetSummary(oMsg)
             szContent = szContent & GetAttachments(oMsg, szAttachFolder, szBody) & "<hr>"
 
-            Dim strContent2 As String = szContent + szBody
-            Dim encoder As System.Text.Encoding = System.Text.Encoding.UTF8
             Using stream As System.IO.FileStream = System.IO.File.Create(szHtml)
-                Dim data() As Byte = encoder.GetBytes(strContent2)
+                Dim data() As Byte = System.Text.Encoding.UTF8.GetBytes(szContent + szBody)
                 stream.Write(data, 0, data.Length)
             End Using
         End If
@@ -398,7 +393,7 @@ Partial Public Class Form1
             name = addr
         End If
 
-        Return "<a href=""mailto:" & System.Net.WebUtility.HtmlEncode(addr) & """>" & System.Net.WebUtility.HtmlEncode(name) & "</" & "a>"
+        Return "<a href=""mailto:" & System.Net.WebUtility.HtmlEncode(addr) & """>" & System.Net.WebUtility.HtmlEncode(name) & "</a>"
     End Function
 
     Public Function GetSummary(ByRef oMsg As POPMSGClass) As String
@@ -471,7 +466,7 @@ Partial Public Class Form1
                     End If
                 End If
 
-                szContent = szContent + "<a href=""" & System.Net.WebUtility.HtmlEncode(tempFolder & "\" & szAttName) & """ target=""_blank"">" & System.Net.WebUtility.HtmlEncode(szAttName) & "</" & "a> "
+                szContent = szContent + "<a href=""" & System.Net.WebUtility.HtmlEncode(tempFolder & "\" & szAttName) & """ target=""_blank"">" & System.Net.WebUtility.HtmlEncode(szAttName) & "</a> "
             Next
             szContent = szContent & "</font><br>"
         End If
