@@ -1,5 +1,5 @@
-' The jobs of JOBS.md through Form1 as its Sub Main creates it, against the local mail server (mailserver/start).
-Public Class JobsTests
+' Form1 as its Sub Main creates it, against the local mail server (mailserver/start).
+Public Class Form1Tests
     Implements IDisposable
 
     Private Const Maildir As String = "/tmp/pop3client-mail/test/Maildir/"
